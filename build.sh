@@ -1,0 +1,8 @@
+#!/bin/sh
+# Builds the library, the program, the stand-ins in stubs/ and the tests, then runs all tests
+# under Mono (in Xvfb, as some tests open forms).
+set -e
+cd "$(dirname "$0")"
+dotnet build 002_TeldaLorPcLink/tests
+xvfb-run -a mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
+    002_TeldaLorPcLink/tests/bin/Debug/net48/TeldaLorPcLink.Tests.dll -noshadow
