@@ -7,5 +7,7 @@ mkdir -p stubs/bin
 gcc -shared -fPIC -O2 -o stubs/bin/libSLABHIDtoUART.so stubs/SLABHIDtoUART.c
 gcc -DPTY_SERVER -O2 -o stubs/bin/meter-pty stubs/SLABHIDtoUART.c
 dotnet build 002_TeldaLorPcLink/tests
+dotnet build 001_Teldalor/tests
 xvfb-run -a mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
-    002_TeldaLorPcLink/tests/bin/Debug/net48/TeldaLorPcLink.Tests.dll -noshadow
+    002_TeldaLorPcLink/tests/bin/Debug/net48/TeldaLorPcLink.Tests.dll \
+    001_Teldalor/tests/bin/Debug/net48/Teldalor.Tests.dll -noshadow

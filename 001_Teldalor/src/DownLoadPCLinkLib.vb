@@ -38,22 +38,22 @@ Public Class DownLoadPCLinkLib
 
             Select Case Model4Accu
                 Case "4243", "4223"
-                    myConn = New SiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.B9600) '19200取巧方式，寫在function裡
+                    myConn = New SiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.BR9600) '19200取巧方式，寫在function裡
                     myMeter = New Td4243(myConn, 7, 50, 500, 3)
                     flag = myMeter.Connect
                 Case "4222", "4225", "4207"
-                    myConn = New SiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.B9600)   '19200取巧方式，寫在function裡
+                    myConn = New SiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.BR9600)   '19200取巧方式，寫在function裡
                     myMeter = New Td4222(myConn, 1, 50, 1000, 1)
                     flag = myMeter.Connect
                 Case "4255"
-                    myConn = New SiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.B19200) '19200取巧方式，寫在function裡
+                    myConn = New SiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.BR19200) '19200取巧方式，寫在function裡
                     myMeter = New GenBgmMeter(myConn, 1, 50, 500, 2)
                     flag = myMeter.Connect
                 ' Auto-detection at 19200 baud is tried first; if it fails, the connection is
                 ' reopened at 9600 as a Td3018_527, and a memory read must succeed before the
                 ' meter counts as connected.
                 Case "3018"
-                    myConn = ConnectionManager.CreateSiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.B19200)   '19200取巧方式，寫在function裡
+                    myConn = ConnectionManager.CreateSiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.BR19200)   '19200取巧方式，寫在function裡
 
                     If myConn IsNot Nothing Then
                         Try
@@ -67,7 +67,7 @@ Public Class DownLoadPCLinkLib
                     End If
 
                     If flag = False Then
-                        myConn = New SiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.B9600)
+                        myConn = New SiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.BR9600)
                         myMeter = New Td3018_527(myConn, 10, 50, 500, 1)
                         myMeter.Connect()
                         Try
@@ -80,7 +80,7 @@ Public Class DownLoadPCLinkLib
                         End Try
                     End If
                 Case Else
-                    myConn = ConnectionManager.CreateSiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.B19200)   '19200取巧方式，寫在function裡
+                    myConn = ConnectionManager.CreateSiliconLabHIDConnection(MeterVID, MeterPID, BaudRateType.BR19200)   '19200取巧方式，寫在function裡
 
                     If myConn IsNot Nothing Then
                         ' This call has no inner Try, so a failure here reaches the outer Catch
@@ -236,7 +236,7 @@ Public Class DownLoadPCLinkLib
                             newRow(5) = "0"
                             ' MBGType is 0 none, 1 AC, 2 PC, 3 QC; only AC and PC also fill MNote.
                             Select Case aborec.BGTypeData
-                                Case TeldaLor.PcLink.Meter.Record.BloodGlucoseType.None
+                                Case TeldaLor.PcLink.Meter.Record.BloodGlucoseType.Gen
                                     newRow(6) = "0"
                                     newRow(7) = ""
                                 Case TeldaLor.PcLink.Meter.Record.BloodGlucoseType.AC
@@ -260,7 +260,7 @@ Public Class DownLoadPCLinkLib
                             newRow(4) = "0"
                             newRow(5) = "0"
                             Select Case bgRecord.BGTypeData
-                                Case BloodGlucoseType.None
+                                Case BloodGlucoseType.Gen
                                     newRow(6) = "0"
                                     newRow(7) = ""
                                 Case BloodGlucoseType.AC
@@ -292,7 +292,7 @@ Public Class DownLoadPCLinkLib
                             Select Case tempRecord.ObjectType
                                 Case TemperatureType.Ear
                                     newRow(2) = "60"
-                                Case TemperatureType.Head
+                                Case TemperatureType.Forehead
                                     newRow(2) = "61"
                                 Case Else
                                     ' Any other temperature kind is stored as ear (60).
