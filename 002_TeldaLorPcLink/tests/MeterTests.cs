@@ -19,13 +19,21 @@ namespace TeldaLor.PcLink.Tests
         private const string NewerRecord = "A6 18 08 0A 78 00 50 48";
 
         /// <summary>
+        /// Writes the lines to a new file and names it in the stand-ins' setting variable.
+        /// </summary>
+        internal static void UseFile(string variable, params string[] lines)
+        {
+            string path = Path.Combine(Path.GetTempPath(), "teldalor-" + Guid.NewGuid() + ".txt");
+            File.WriteAllLines(path, lines);
+            Environment.SetEnvironmentVariable(variable, path);
+        }
+
+        /// <summary>
         /// Points the stand-in of SLABHIDtoUART.dll at a new meter file with these lines.
         /// </summary>
         internal static void UseMeter(params string[] lines)
         {
-            string path = Path.Combine(Path.GetTempPath(), "teldalor-meter-" + Guid.NewGuid() + ".txt");
-            File.WriteAllLines(path, lines);
-            Environment.SetEnvironmentVariable("TELDALOR_METER_FILE", path);
+            UseFile("TELDALOR_METER_FILE", lines);
         }
 
         private static SiliconLabHIDConnection Connect()

@@ -43,9 +43,7 @@ namespace TeldaLor.PcLink.Tests
         /// </summary>
         private static void UseDevices(params string[] captions)
         {
-            string path = Path.Combine(Path.GetTempPath(), "teldalor-devices-" + Guid.NewGuid() + ".txt");
-            File.WriteAllLines(path, captions);
-            Environment.SetEnvironmentVariable("TELDALOR_DEVICE_LIST", path);
+            MeterTests.UseFile("TELDALOR_DEVICE_LIST", captions);
         }
 
         [Fact]
