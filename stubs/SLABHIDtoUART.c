@@ -21,7 +21,7 @@
 #include <time.h>
 
 #define MAX_RECORDS 351
-#define SLOTS (MAX_RECORDS + 1) /* slots 0 to 351, as Td3018_527 reads the ring */
+#define SLOTS MAX_RECORDS /* slots 0 to 350, the ring that Td3018_527 reads */
 #define A_MODEL 0x02
 #define A_COUNT 0x3a
 #define A_NEWEST 0x3c

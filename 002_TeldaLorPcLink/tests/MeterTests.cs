@@ -125,7 +125,7 @@ namespace TeldaLor.PcLink.Tests
         [Fact]
         public void Td3018ReadsItsWrappedRingThroughMemory()
         {
-            // 355 records in 352 slots: the newest is in slot 2, the oldest kept in slot 3; byte 4 numbers them.
+            // 355 records in 351 slots: the newest is in slot 3, the oldest kept in slot 4; byte 4 numbers them.
             UseMeter(new[] { "model 3018" }.Concat(Enumerable.Range(0, 355).Select(n => "A5 18 07 09 " + (n % 256).ToString("X2") + " 50 48 00")).ToArray());
             SiliconLabHIDConnection connection = Connect();
             Assert.Throws<MeterCommandException>(() => MeterManager.GetConnectedMeter(connection));
@@ -137,7 +137,7 @@ namespace TeldaLor.PcLink.Tests
             {
                 Assert.Equal(MeterType.Td3018, meter.GetMeterType());
                 Assert.Equal(351, meter.GetRecordAmount(MeterUserNo.User1));
-                foreach (int index in new[] { 0, 2, 3, 350 })
+                foreach (int index in new[] { 0, 3, 4, 350 })
                     Assert.Equal((354 - index) % 256, ((BloodPressure)meter.GetRecord(index, MeterUserNo.User1)).Systolic);
 
                 meter.ClearAllRecords(MeterUserNo.User1);

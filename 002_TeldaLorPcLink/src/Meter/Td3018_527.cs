@@ -100,7 +100,7 @@ namespace TeldaLor.PcLink.Meter
                 if (recIndex <= NewestIdx)
                     memList_High = MemoryBase + ((NewestIdx - recIndex) * MemoryOffset);
                 else
-                    memList_High = MemoryBase + (((MaxRecord + OldestIdx) - recIndex) * MemoryOffset);
+                    memList_High = MemoryBase + (((MaxRecord + NewestIdx) - recIndex) * MemoryOffset);
             }
 
             // An 8-byte record is read as four 2-byte words at consecutive addresses.
