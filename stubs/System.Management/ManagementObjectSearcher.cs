@@ -10,7 +10,7 @@ using System.Text.RegularExpressions;
 
 namespace System.Management
 {
-    public class ManagementObjectSearcher
+    public class ManagementObjectSearcher : IDisposable
     {
         private readonly string queryString;
 
@@ -31,9 +31,11 @@ namespace System.Management
             }
             return new ManagementObjectCollection(captions.Select(caption => new ManagementObject(caption)).ToList());
         }
+
+        public void Dispose() { }
     }
 
-    public class ManagementObjectCollection : IEnumerable
+    public class ManagementObjectCollection : IEnumerable, IDisposable
     {
         private readonly List<ManagementObject> objects;
 
@@ -51,6 +53,8 @@ namespace System.Management
         {
             return objects.GetEnumerator();
         }
+
+        public void Dispose() { }
     }
 
     public class ManagementObject

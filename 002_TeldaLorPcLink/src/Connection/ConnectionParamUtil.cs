@@ -154,26 +154,27 @@ namespace TeldaLor.PcLink.Connection
         private static string QuerySerialPortName(String hardwareVendorName)
         {
             //搜尋所有電腦中識別出來的硬體清單
-            ManagementObjectSearcher deviceManager = new ManagementObjectSearcher(@"root\CIMV2", "SELECT * FROM Win32_PnPEntity " +
+            using (ManagementObjectSearcher deviceManager = new ManagementObjectSearcher(@"root\CIMV2", "SELECT * FROM Win32_PnPEntity " +
                                                                                    " WHERE Caption LIKE '%" + hardwareVendorName.Trim() + "%' " +
-                                                                                   "   AND Caption LIKE '%(COM%'");
-
-            ManagementObjectCollection deviceCollections = deviceManager.Get();
-            // More than one match is an error rather than a guess, so the caller moves on to the
-            // next vendor.
-            if (deviceCollections.Count > 1)
-                throw new ManySerialPortFoundException("found " + deviceCollections.Count + " matched serial ports");
-
-            if (deviceCollections.Count == 1)
+                                                                                   "   AND Caption LIKE '%(COM%'"))
+            using (ManagementObjectCollection deviceCollections = deviceManager.Get())
             {
-                log.Debug("found [" + hardwareVendorName + "] rs232 device");
-                foreach (ManagementObject obj in deviceManager.Get())
+                // More than one match is an error rather than a guess, so the caller moves on to the
+                // next vendor.
+                if (deviceCollections.Count > 1)
+                    throw new ManySerialPortFoundException("found " + deviceCollections.Count + " matched serial ports");
+
+                if (deviceCollections.Count == 1)
                 {
-                    string deviceCaption = obj["Caption"].ToString().Trim();
-                    log.Debug("deviceCaption : " + deviceCaption);
-                    int comIndex = deviceCaption.IndexOf("(COM");
-                    //Prolific USB-to-Serial Comm Port (COM3)
-                    return deviceCaption.Substring(comIndex).Replace("(", "").Replace(")", "");
+                    log.Debug("found [" + hardwareVendorName + "] rs232 device");
+                    foreach (ManagementObject obj in deviceCollections)
+                    {
+                        string deviceCaption = obj["Caption"].ToString().Trim();
+                        log.Debug("deviceCaption : " + deviceCaption);
+                        int comIndex = deviceCaption.IndexOf("(COM");
+                        //Prolific USB-to-Serial Comm Port (COM3)
+                        return deviceCaption.Substring(comIndex).Replace("(", "").Replace(")", "");
+                    }
                 }
             }
 
