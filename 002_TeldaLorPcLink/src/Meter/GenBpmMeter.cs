@@ -35,16 +35,16 @@ namespace TeldaLor.PcLink.Meter
         {
             // The index is sent low byte first. A value of 0xFF or less goes in the low byte with
             // a high byte of 0.
-            int lowerBound = 0;
-            int upperBound = 0;
+            int lowByte = 0;
+            int highByte = 0;
             if (recIndex > 0xff)
             {
-                lowerBound = recIndex & 0xff;
-                upperBound = recIndex >> 8;
+                lowByte = recIndex & 0xff;
+                highByte = recIndex >> 8;
             }
             else
             {
-                lowerBound = recIndex;
+                lowByte = recIndex;
             }
             //把所有的 meter user no 設定成 0
             if (IsSingleUserMeter())
@@ -55,10 +55,10 @@ namespace TeldaLor.PcLink.Meter
 
             //51 25 n 00 00 userNo A3 => 得到 trx25_realdata
             //51 26 n 00 00 userNo A3 => 得到 trx26_realdata
-            byte[] rx25Data = connection.SendAndReceive(new byte[] { 0x51, 0x25, (byte)lowerBound, (byte)upperBound, 0x00, (byte)userNo, 0xa3 }, 8);
+            byte[] rx25Data = connection.SendAndReceive(new byte[] { 0x51, 0x25, (byte)lowByte, (byte)highByte, 0x00, (byte)userNo, 0xa3 }, 8);
             // Reply bytes 2 to 5 of RX25 and then RX26 are joined, in that order, into the 8-byte
             // record that BloodPressure decodes.
-            byte[] rx26Data = connection.SendAndReceive(new byte[] { 0x51, 0x26, (byte)lowerBound, (byte)upperBound, 0x00, (byte)userNo, 0xa3 }, 8);
+            byte[] rx26Data = connection.SendAndReceive(new byte[] { 0x51, 0x26, (byte)lowByte, (byte)highByte, 0x00, (byte)userNo, 0xa3 }, 8);
 
             byte[] rx25And26Data = new byte[8];
             rx25And26Data[0] = rx25Data[2];

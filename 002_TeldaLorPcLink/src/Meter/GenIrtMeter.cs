@@ -37,16 +37,16 @@ namespace TeldaLor.PcLink.Meter
             // An index is sent as a little-endian 16-bit pair. For example, 0x012C is sent as low
             // byte 0x2C and high byte 0x01. The shift is unmasked, so an index above 0xFFFF is
             // truncated by the byte cast.
-            int lowerBound = 0;
-            int upperBound = 0;
+            int lowByte = 0;
+            int highByte = 0;
             if (recIndex > 0xff)
             {
-                lowerBound = recIndex & 0xff;
-                upperBound = recIndex >> 8;
+                lowByte = recIndex & 0xff;
+                highByte = recIndex >> 8;
             }
             else
             {
-                lowerBound = recIndex;
+                lowByte = recIndex;
             }
             //把所有的 meter user no 設定成 0
             if (IsSingleUserMeter())
@@ -90,10 +90,10 @@ namespace TeldaLor.PcLink.Meter
             //51 26 00 00 00 00 A3
             //51 26 15 00 00 00 A3
 
-            byte[] rx25Data = connection.SendAndReceive(new byte[] { 0x51, 0x25, (byte)lowerBound, (byte)upperBound, 0x00, (byte)userNo, 0xa3 }, 8);
+            byte[] rx25Data = connection.SendAndReceive(new byte[] { 0x51, 0x25, (byte)lowByte, (byte)highByte, 0x00, (byte)userNo, 0xa3 }, 8);
             // RX25 must be read before RX26. Only payload bytes 2 to 5 of each 8-byte reply are
             // kept.
-            byte[] rx26Data = connection.SendAndReceive(new byte[] { 0x51, 0x26, (byte)lowerBound, (byte)upperBound, 0x00, (byte)userNo, 0xa3 }, 8);
+            byte[] rx26Data = connection.SendAndReceive(new byte[] { 0x51, 0x26, (byte)lowByte, (byte)highByte, 0x00, (byte)userNo, 0xa3 }, 8);
 
             byte[] rx25And26Data = new byte[8];
             rx25And26Data[0] = rx25Data[2];
