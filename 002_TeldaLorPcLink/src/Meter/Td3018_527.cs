@@ -25,11 +25,11 @@ namespace TeldaLor.PcLink.Meter
         public override byte[] GetMemoryData(byte lowByteAddress, byte highByteAddress)
         {
             // Each read returns one 16-bit word in bytes 4 and 5 of the reply.
-            byte[] rx30RealData = connection.SendAndReceiveNoChecksum(new byte[] { 0x51, 0x22, lowByteAddress, highByteAddress, 0x00, 0x00, 0xa3 }, 7, 2);
+            byte[] rxData = connection.SendAndReceiveNoChecksum(new byte[] { 0x51, 0x22, lowByteAddress, highByteAddress, 0x00, 0x00, 0xa3 }, 7, 2);
 
             byte[] dataSection = new byte[2];
-            dataSection[0] = rx30RealData[4];
-            dataSection[1] = rx30RealData[5];
+            dataSection[0] = rxData[4];
+            dataSection[1] = rxData[5];
 
             return dataSection;
         }
@@ -86,35 +86,35 @@ namespace TeldaLor.PcLink.Meter
 
         public AbstractRecord GetRecord(int recIndex)
         {
-            byte memList = 0;
-            byte memHigh = 0;
-            int memList_High = 0;
-            byte[] recorded = new byte[8];
+            byte lowByteAddress = 0;
+            byte highByteAddress = 0;
+            int recordAddress = 0;
+            byte[] recordBytes = new byte[8];
 
             // Index 0 is the newest record. When OldestIdx is set, the ring has wrapped, and
             // indexes past NewestIdx count back from the end of the buffer.
             if (OldestIdx == 0)
-                memList_High = MemoryBase + ((NewestIdx - recIndex) * MemoryOffset);
+                recordAddress = MemoryBase + ((NewestIdx - recIndex) * MemoryOffset);
             else if (OldestIdx > 0)
             {
                 if (recIndex <= NewestIdx)
-                    memList_High = MemoryBase + ((NewestIdx - recIndex) * MemoryOffset);
+                    recordAddress = MemoryBase + ((NewestIdx - recIndex) * MemoryOffset);
                 else
-                    memList_High = MemoryBase + (((MaxRecord + NewestIdx) - recIndex) * MemoryOffset);
+                    recordAddress = MemoryBase + (((MaxRecord + NewestIdx) - recIndex) * MemoryOffset);
             }
 
             // An 8-byte record is read as four 2-byte words at consecutive addresses.
-            for (int List_High = 0; List_High < 4; List_High++)
+            for (int word = 0; word < 4; word++)
             {
-                memList = Convert.ToByte((memList_High + (2 * List_High)) & 0xFF);
-                memHigh = Convert.ToByte((memList_High + (2 * List_High)) >> 8);
+                lowByteAddress = Convert.ToByte((recordAddress + (2 * word)) & 0xFF);
+                highByteAddress = Convert.ToByte((recordAddress + (2 * word)) >> 8);
                 
-                byte[] bytes = GetMemoryData(memList, memHigh);
-                recorded[(2 * List_High)] = bytes[0];
-                recorded[(2 * List_High + 1)] = bytes[1];
+                byte[] bytes = GetMemoryData(lowByteAddress, highByteAddress);
+                recordBytes[(2 * word)] = bytes[0];
+                recordBytes[(2 * word + 1)] = bytes[1];
             }
             
-            return new BloodPressure(recorded);
+            return new BloodPressure(recordBytes);
         }
 
         public void ClearAllRecords()
