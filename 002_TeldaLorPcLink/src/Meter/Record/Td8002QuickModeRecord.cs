@@ -19,13 +19,13 @@ namespace TeldaLor.PcLink.Meter.Record
             // The record type is at offset 2, and its values 0 to 3 match QuickModeDataClass. For
             // any other value all four sub-records stay null.
             byte dataType = rx25Cmd[2];
-            int measureMinute = (int)rx25Cmd[4];
-            int measureHour = (int)rx25Cmd[5];
-            int measureDay = (int)rx25Cmd[6];
-            int measureMonth = (int)rx25Cmd[7];
+            int measureMinute = rx25Cmd[4];
+            int measureHour = rx25Cmd[5];
+            int measureDay = rx25Cmd[6];
+            int measureMonth = rx25Cmd[7];
             // The date fields are plain bytes in the order minute, hour, day, month and a year
             // offset from 2000. An invalid combination makes the DateTime constructor throw.
-            int measureYear = 2000 + (int)rx25Cmd[8];
+            int measureYear = 2000 + rx25Cmd[8];
             DateTime measureDateTime = new DateTime(measureYear, measureMonth, measureDay, measureHour, measureMinute, 0);
 
 
@@ -34,8 +34,6 @@ namespace TeldaLor.PcLink.Meter.Record
             int diastolicAndspO2FirstValue = 0;
             int pulseFirstValueAndspO2SecondValue=0;
             int meanArterialPressure = 0;
-            int pulseSecondValue = 0;
-            int glucoseValue=0;
             decimal temperatureValue = 0;
             BloodPressure bloodPressure = null;
             Spo2 spO2 = null;
@@ -46,10 +44,10 @@ namespace TeldaLor.PcLink.Meter.Record
                     // Each value is a little-endian 16-bit word starting at offset 10. The high
                     // byte is shifted into place, so 0x78 at offset 10 and 0x00 at offset 11 give
                     // 120.
-                    systolicFirstValueAndglucoseValue = (int)((rx25Cmd[10 + 1] << 8) + (rx25Cmd[10]));
-                    diastolicAndspO2FirstValue = (int)((rx25Cmd[12 + 1] << 8) + (rx25Cmd[12]));
-                    pulseFirstValueAndspO2SecondValue = (int)((rx25Cmd[14 + 1] << 8) + (rx25Cmd[14]));
-                    meanArterialPressure = (int)((rx25Cmd[16 + 1] << 8) + (rx25Cmd[16]));
+                    systolicFirstValueAndglucoseValue = (rx25Cmd[10 + 1] << 8) + rx25Cmd[10];
+                    diastolicAndspO2FirstValue = (rx25Cmd[12 + 1] << 8) + rx25Cmd[12];
+                    pulseFirstValueAndspO2SecondValue = (rx25Cmd[14 + 1] << 8) + rx25Cmd[14];
+                    meanArterialPressure = (rx25Cmd[16 + 1] << 8) + rx25Cmd[16];
 
                     bloodPressure = new BloodPressure(measureDateTime, systolicFirstValueAndglucoseValue, diastolicAndspO2FirstValue, pulseFirstValueAndspO2SecondValue, meanArterialPressure, false, false, false, false);
                     break;
@@ -57,13 +55,13 @@ namespace TeldaLor.PcLink.Meter.Record
                 case 1:
                     // For type 1 the two words are passed to Spo2 in this order. The reused local
                     // names come from the blood pressure layout.
-                    pulseFirstValueAndspO2SecondValue = (int)((rx25Cmd[10 + 1] << 8) + (rx25Cmd[10]));
-                    meanArterialPressure = (int)((rx25Cmd[12 + 1] << 8) + (rx25Cmd[12]));
+                    pulseFirstValueAndspO2SecondValue = (rx25Cmd[10 + 1] << 8) + rx25Cmd[10];
+                    meanArterialPressure = (rx25Cmd[12 + 1] << 8) + rx25Cmd[12];
                     spO2 = new Spo2(measureDateTime, pulseFirstValueAndspO2SecondValue, meanArterialPressure);
                     break;
 
                 case 2:
-                    systolicFirstValueAndglucoseValue = (int)((rx25Cmd[10 + 1] << 8) + (rx25Cmd[10]));
+                    systolicFirstValueAndglucoseValue = (rx25Cmd[10 + 1] << 8) + rx25Cmd[10];
                     // A quick-mode glucose reading has no meal tag, so it is always recorded as
                     // Gen with the other fields set to 0.
                     bloodGlucose = new BloodGlucose(measureDateTime, systolicFirstValueAndglucoseValue, 0, BloodGlucoseType.Gen, 0);
@@ -72,7 +70,7 @@ namespace TeldaLor.PcLink.Meter.Record
                 case 3:
                     // The value is in tenths of a degree. The ambient temperature is not sent and
                     // is set to 0, and the type is always reported as Ear.
-                    temperatureValue = (int)((rx25Cmd[10 + 1] << 8) + (rx25Cmd[10])) * 0.1m;
+                    temperatureValue = ((rx25Cmd[10 + 1] << 8) + rx25Cmd[10]) * 0.1m;
                     temperature = new Temperature(measureDateTime, temperatureValue, 0.0m, TemperatureType.Ear);
                     break;
 
