@@ -130,11 +130,11 @@ namespace TeldaLor.PcLink.Connection
             {
                 try
                 {
-                    SiliconLabHIDConnection sibleHID = new SiliconLabHIDConnection(supportedHID.MeterVID, supportedHID.MeterPID, BaudRateType.BR19200);
+                    SiliconLabHIDConnection hidConnection = new SiliconLabHIDConnection(supportedHID.MeterVID, supportedHID.MeterPID, BaudRateType.BR19200);
 
-                    if (sibleHID.ConnectMeter())
+                    if (hidConnection.ConnectMeter())
                     {
-                        sibleHID.DisconnectMeter();
+                        hidConnection.DisconnectMeter();
                         meterVID = supportedHID.MeterVID;
                         meterPID = supportedHID.MeterPID;
                         matchSupportedHID = true;
