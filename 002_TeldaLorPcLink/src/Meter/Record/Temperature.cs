@@ -40,7 +40,7 @@ namespace TeldaLor.PcLink.Meter.Record
             // RX26 and carry the two temperatures. The array needs at least 8 bytes.
             int theDay = (rx25Andrx26DataBytes[0] & 0x1f);
             // The month is split across bytes: the top 3 bits of byte 0 are its low bits and bit 0
-            // of byte 1 is bit 3. For example, byte0=0xA5 and byte1=0x19 give day 5, month 5 and
+            // of byte 1 is bit 3. For example, byte0=0xA5 and byte1=0x18 give day 5, month 5 and
             // year 2012.
             int theMonth = ((rx25Andrx26DataBytes[0] >> 5) + ((rx25Andrx26DataBytes[1] & 0x1) << 3));
             // The year is stored as a 7-bit offset from 2000, so it covers 2000 to 2127.
