@@ -202,11 +202,11 @@ Public Class DownLoadPCLinkLib
 
                 ' get newest n-record
                 Dim OldRecord As AbstractRecord
-                Dim aborec As Td4222BloodGlucose
+                Dim td4222Record As Td4222BloodGlucose
                 Dim bgRecord As BloodGlucose
                 Dim bpRecord As BloodPressure
                 Dim tempRecord As Temperature
-                Dim Td3322Flag As Boolean = True
+                Dim recordTypeKnown As Boolean = True
 
                 For i = 0 To RetNum - 1
                     If i > RetNum - 1 Then
@@ -221,8 +221,8 @@ Public Class DownLoadPCLinkLib
                         ' The type name is matched as text; Td4222BloodGlucose also contains
                         ' "BloodGlucose", so this test must come before the general one.
                         If OldRecord.GetType().ToString().Contains("Td4222BloodGlucose") Then
-                            aborec = CType(OldRecord, Td4222BloodGlucose)
-                            Dim d As DateTime = aborec.MeasureDateTime
+                            td4222Record = CType(OldRecord, Td4222BloodGlucose)
+                            Dim d As DateTime = td4222Record.MeasureDateTime
 
                             ' Parts are not zero-padded, so month 3, day 5 gives ".../3/5" and
                             ' 9:07 gives "9:7".
@@ -231,21 +231,21 @@ Public Class DownLoadPCLinkLib
                             ' MType 1 is glucose, 2 is blood pressure, 60 and 61 are ear and head
                             ' temperature.
                             newRow(2) = "1"
-                            newRow(3) = aborec.Glucose.ToString
+                            newRow(3) = td4222Record.Glucose.ToString
                             newRow(4) = "0"
                             newRow(5) = "0"
                             ' MBGType is 0 none, 1 AC, 2 PC, 3 QC; only AC and PC also fill MNote.
-                            Select Case aborec.BGTypeData
-                                Case TeldaLor.PcLink.Meter.Record.BloodGlucoseType.Gen
+                            Select Case td4222Record.BGTypeData
+                                Case BloodGlucoseType.Gen
                                     newRow(6) = "0"
                                     newRow(7) = ""
-                                Case TeldaLor.PcLink.Meter.Record.BloodGlucoseType.AC
+                                Case BloodGlucoseType.AC
                                     newRow(6) = "1"
                                     newRow(7) = "AC"
-                                Case TeldaLor.PcLink.Meter.Record.BloodGlucoseType.PC
+                                Case BloodGlucoseType.PC
                                     newRow(6) = "2"
                                     newRow(7) = "PC"
-                                Case TeldaLor.PcLink.Meter.Record.BloodGlucoseType.QC
+                                Case BloodGlucoseType.QC
                                     newRow(6) = "3"
                                     newRow(7) = ""
                             End Select
@@ -306,7 +306,7 @@ Public Class DownLoadPCLinkLib
                         Else
                             ' An unknown record type stops the download at this record; the rows
                             ' read before it are still returned.
-                            Td3322Flag = False
+                            recordTypeKnown = False
                         End If
                     Else
                         ' A missing record also ends the loop early and keeps the rows already
@@ -315,7 +315,7 @@ Public Class DownLoadPCLinkLib
                         Exit For
                     End If
 
-                    If Td3322Flag = True Then
+                    If recordTypeKnown = True Then
                         dt.Rows.Add(newRow)
                     Else
                         MsgBox(MainForm.Default.rm.GetString("Msg_ReadMeterData"), , MainForm.Default.rm.GetString("FormTitle"))
